@@ -6,6 +6,8 @@ Public Class Player
     ' propriete de la classe
     Private mPlayPath As String
     Private mPan As Single = 0
+    ' Kept here so that FMOD's end callback lives as long as the channel.
+    Private mPlayEndCallback As FMOD_CHANNEL_CALLBACK = AddressOf ChannelEnd
 
     'Declaration des evenements
     Public Event PlayEnd()
@@ -91,6 +93,10 @@ Public Class Player
         'on applique a la nouvelle chanson le pan choisi
         result = FMOD_Channel_SetPan(Variable_global.channel, mPan)
 
+        ' FMOD calls ChannelEnd from System_Update once the song has played to its end.
+        result = FMOD_Channel_SetCallback(Variable_global.channel, FMOD_CHANNEL_CALLBACKTYPE.FMOD_CHANNEL_CALLBACKTYPE_END, mPlayEndCallback, 0)
+        ERRCHECK(result)
+
         Variable_global.mPlayStatu = 0
 
         RaiseEvent StatuChange()
@@ -125,6 +131,11 @@ Public Class Player
 #End Region
 
 #Region "Procedure utilitaire"
+    Private Function ChannelEnd(ByVal channel As Integer, ByVal type As FMOD_CHANNEL_CALLBACKTYPE, ByVal command As Integer, ByVal commanddata1 As Integer, ByVal commanddata2 As Integer) As FMOD_RESULT
+        RaiseEvent PlayEnd()
+        Return FMOD_RESULT.FMOD_OK
+    End Function
+
     Private Sub ERRCHECK(ByRef result As FMOD_RESULT)
         If result <> FMOD_RESULT.FMOD_OK Then
             Dim myrep As MsgBoxResult = MsgBox("FMOD error! (" & CInt(result) & ") " & FMOD_ErrorString(result))

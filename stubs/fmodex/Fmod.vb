@@ -24,6 +24,12 @@ Public Enum FMOD_CHANNELINDEX
     FMOD_CHANNEL_FREE = -1
 End Enum
 
+Public Enum FMOD_CHANNEL_CALLBACKTYPE
+    FMOD_CHANNEL_CALLBACKTYPE_END = 0
+End Enum
+
+Public Delegate Function FMOD_CHANNEL_CALLBACK(ByVal channel As Integer, ByVal type As FMOD_CHANNEL_CALLBACKTYPE, ByVal command As Integer, ByVal commanddata1 As Integer, ByVal commanddata2 As Integer) As FMOD_RESULT
+
 Public Enum FMOD_INITFLAGS
     FMOD_INIT_NORMAL = 0
 End Enum
@@ -59,6 +65,9 @@ Public Module Fmod
         Public Sound As Sound
         Public ReadOnly Clock As New Stopwatch
         Public Pan As Single
+        Public Handle As Integer
+        Public OnEnd As FMOD_CHANNEL_CALLBACK
+        Public Command As Integer
 
         ' Index in the sound of the sample that plays now.
         Public Function Position() As Long
@@ -142,7 +151,8 @@ Public Module Fmod
         Dim started As New Channel With {.Owner = owner, .Sound = played}
         owner.Channels.Add(started)
         If paused = 0 Then started.Clock.Start()
-        channel = NewHandle(started)
+        started.Handle = NewHandle(started)
+        channel = started.Handle
         Return FMOD_RESULT.FMOD_OK
     End Function
 
@@ -197,11 +207,26 @@ Public Module Fmod
         Return FMOD_RESULT.FMOD_OK
     End Function
 
-    ''' <summary>Frees the channels that have played to their end.</summary>
+    ''' <summary>
+    ''' Frees the channels that have played to their end and calls their end callback. A stopped
+    ''' channel is already freed, so it calls none.
+    ''' </summary>
     Public Function FMOD_System_Update(ByVal system As Integer) As FMOD_RESULT
         Dim owner As SoundSystem = Find(Of SoundSystem)(system)
         If owner Is Nothing Then Return FMOD_RESULT.FMOD_ERR_INVALID_HANDLE
-        owner.Channels.RemoveAll(Function(c) Not c.Playing())
+        For Each ended As Channel In owner.Channels.FindAll(Function(c) Not c.Playing())
+            owner.Channels.Remove(ended)
+            If ended.OnEnd IsNot Nothing Then ended.OnEnd(ended.Handle, FMOD_CHANNEL_CALLBACKTYPE.FMOD_CHANNEL_CALLBACKTYPE_END, ended.Command, 0, 0)
+        Next
+        Return FMOD_RESULT.FMOD_OK
+    End Function
+
+    ''' <summary>Keeps the channel's end callback, the only type there is here.</summary>
+    Public Function FMOD_Channel_SetCallback(ByVal channel As Integer, ByVal type As FMOD_CHANNEL_CALLBACKTYPE, ByVal callback As FMOD_CHANNEL_CALLBACK, ByVal command As Integer) As FMOD_RESULT
+        Dim target As Channel = Find(Of Channel)(channel)
+        If target Is Nothing Then Return FMOD_RESULT.FMOD_ERR_INVALID_HANDLE
+        target.OnEnd = callback
+        target.Command = command
         Return FMOD_RESULT.FMOD_OK
     End Function
 

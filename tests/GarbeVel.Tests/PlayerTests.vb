@@ -69,4 +69,20 @@ Public Class PlayerTests
         Assert.Equal(0, Lit(Graph("VBarGraphe1")).Sum())
         Assert.True(Lit(Graph("VBarGraphe2"))(HighBar) > 40)
     End Sub
+
+    <Fact>
+    Public Sub PlayEndIsRaisedOnceAtTheSongsEndButNotWhenStopped()
+        Dim ends As Integer
+        AddHandler Player.PlayEnd, Sub() ends += 1
+        Dim song = Wav(0.2, Low, High)
+        Play(song)
+        Player.PlayerStop()
+        Play(song)
+        Play(song)
+        For refresh As Integer = 1 To 20
+            Spectrum.DrawSpectrum()
+            Pump(25)
+        Next
+        Assert.Equal(1, ends)
+    End Sub
 End Class
