@@ -16,12 +16,12 @@ Public Enum FMOD_RESULT
 End Enum
 
 <Flags()> Public Enum FMOD_MODE
-    FMOD_2D = &H8
-    FMOD_SOFTWARE = &H40
+    FMOD_2D = 1
+    FMOD_SOFTWARE = 2
 End Enum
 
 Public Enum FMOD_CHANNELINDEX
-    FMOD_CHANNEL_FREE = -1
+    FMOD_CHANNEL_FREE = 0
 End Enum
 
 Public Enum FMOD_CHANNEL_CALLBACKTYPE
@@ -92,6 +92,14 @@ Public Module Fmod
         Return TryCast(Objects(handle - 1), T)
     End Function
 
+    ' Does work on the channel that handle names, or answers that there is none.
+    Private Function OnChannel(ByVal handle As Integer, ByVal work As Action(Of Channel)) As FMOD_RESULT
+        Dim target As Channel = Find(Of Channel)(handle)
+        If target Is Nothing Then Return FMOD_RESULT.FMOD_ERR_INVALID_HANDLE
+        work(target)
+        Return FMOD_RESULT.FMOD_OK
+    End Function
+
     Public Function FMOD_System_Create(ByRef system As Integer) As FMOD_RESULT
         system = NewHandle(New SoundSystem)
         Return FMOD_RESULT.FMOD_OK
@@ -134,7 +142,7 @@ Public Module Fmod
                 Next
                 decoded.Rate = reader.WaveFormat.SampleRate
             End Using
-        Catch ex As Exception
+        Catch
             Return FMOD_RESULT.FMOD_ERR_FORMAT
         End Try
         sound = NewHandle(decoded)
@@ -223,18 +231,14 @@ Public Module Fmod
 
     ''' <summary>Keeps the channel's end callback, the only type there is here.</summary>
     Public Function FMOD_Channel_SetCallback(ByVal channel As Integer, ByVal type As FMOD_CHANNEL_CALLBACKTYPE, ByVal callback As FMOD_CHANNEL_CALLBACK, ByVal command As Integer) As FMOD_RESULT
-        Dim target As Channel = Find(Of Channel)(channel)
-        If target Is Nothing Then Return FMOD_RESULT.FMOD_ERR_INVALID_HANDLE
-        target.OnEnd = callback
-        target.Command = command
-        Return FMOD_RESULT.FMOD_OK
+        Return OnChannel(channel, Sub(target)
+                                      target.OnEnd = callback
+                                      target.Command = command
+                                  End Sub)
     End Function
 
     Public Function FMOD_Channel_SetPan(ByVal channel As Integer, ByVal pan As Single) As FMOD_RESULT
-        Dim target As Channel = Find(Of Channel)(channel)
-        If target Is Nothing Then Return FMOD_RESULT.FMOD_ERR_INVALID_HANDLE
-        target.Pan = pan
-        Return FMOD_RESULT.FMOD_OK
+        Return OnChannel(channel, Sub(target) target.Pan = pan)
     End Function
 
     Public Function FMOD_Channel_IsPlaying(ByVal channel As Integer, ByRef isplaying As Integer) As FMOD_RESULT
@@ -245,10 +249,7 @@ Public Module Fmod
     End Function
 
     Public Function FMOD_Channel_Stop(ByVal channel As Integer) As FMOD_RESULT
-        Dim target As Channel = Find(Of Channel)(channel)
-        If target Is Nothing Then Return FMOD_RESULT.FMOD_ERR_INVALID_HANDLE
-        target.Owner.Channels.Remove(target)
-        Return FMOD_RESULT.FMOD_OK
+        Return OnChannel(channel, Sub(target) target.Owner.Channels.Remove(target))
     End Function
 
     Public Function FMOD_ErrorString(ByVal errcode As FMOD_RESULT) As String
