@@ -55,14 +55,14 @@ Public Module Fmod
         Public ReadOnly Channels As New List(Of Channel)
     End Class
 
-    Private Class Sound
+    Private Class SoundData
         Public Samples()() As Single   ' one array a channel of the file
         Public Rate As Integer
     End Class
 
     Private Class Channel
         Public Owner As SoundSystem
-        Public Sound As Sound
+        Public Sound As SoundData
         Public ReadOnly Clock As New Stopwatch
         Public Pan As Single
         Public Handle As Integer
@@ -121,7 +121,7 @@ Public Module Fmod
         sound = 0
         If Find(Of SoundSystem)(system) Is Nothing Then Return FMOD_RESULT.FMOD_ERR_INVALID_HANDLE
         If Not IO.File.Exists(name) Then Return FMOD_RESULT.FMOD_ERR_FILE_NOTFOUND
-        Dim decoded As New Sound
+        Dim decoded As New SoundData
         Try
             Using reader As New WaveFileReader(name)
                 Dim count As Integer = reader.WaveFormat.Channels
@@ -154,7 +154,7 @@ Public Module Fmod
         channel = 0
         Dim owner As SoundSystem = Find(Of SoundSystem)(system)
         If owner Is Nothing Then Return FMOD_RESULT.FMOD_ERR_INVALID_HANDLE
-        Dim played As Sound = Find(Of Sound)(sound)
+        Dim played As SoundData = Find(Of SoundData)(sound)
         If played Is Nothing Then Return FMOD_RESULT.FMOD_ERR_INVALID_PARAM
         Dim started As New Channel With {.Owner = owner, .Sound = played}
         owner.Channels.Add(started)
@@ -176,9 +176,9 @@ Public Module Fmod
     End Function
 
     ''' <summary>
-    ''' Writes numvalues magnitudes, from spectrumarray on, of the FFT of the last 2 x numvalues
-    ''' samples mixed for output channel channeloffset (0 left, 1 right). A full-scale sine gives
-    ''' about 1.0 at its bin.
+    ''' Writes numvalues magnitudes, from spectrumarray on, of the FFT of the 2 x numvalues
+    ''' samples from the current position, mixed for output channel channeloffset (0 left, 1
+    ''' right). A full-scale sine gives about 1.0 at its bin.
     ''' </summary>
     Public Function FMOD_System_GetSpectrum(ByVal system As Integer, ByRef spectrumarray As Single, ByVal numvalues As Integer, ByVal channeloffset As Integer, ByVal windowtype As FMOD_DSP_FFT_WINDOW) As FMOD_RESULT
         Dim owner As SoundSystem = Find(Of SoundSystem)(system)
