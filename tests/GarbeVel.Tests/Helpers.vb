@@ -16,6 +16,7 @@ Public MustInherit Class Hosted
     Protected ReadOnly Host As New Form
     Protected ReadOnly Spectrum As New GarbeVel.FmodSpectrum
     Protected ReadOnly Player As New GarbeVel.Player
+    Private ReadOnly Songs As New List(Of String)
 
     Protected Sub New()
         Host.Controls.Add(Spectrum)
@@ -26,6 +27,7 @@ Public MustInherit Class Hosted
     Public Sub Dispose() Implements IDisposable.Dispose
         Player.PlayerStop()
         Host.Dispose()
+        Songs.ForEach(AddressOf IO.File.Delete)
     End Sub
 
     Protected Function Graph(ByVal name As String) As GarbeVel.VbarGraphe
@@ -37,9 +39,10 @@ Public MustInherit Class Hosted
         Player.PlayerPlay()
     End Sub
 
-    ''' <summary>Writes a stereo WAV at 44100 Hz, one sine in each channel.</summary>
-    Public Shared Function Wav(ByVal seconds As Double, ByVal leftHz As Double, ByVal rightHz As Double, Optional ByVal amplitude As Single = 0.9F) As String
+    ''' <summary>Writes a stereo WAV at 44100 Hz, one sine in each channel; Dispose deletes it.</summary>
+    Protected Function Wav(ByVal seconds As Double, ByVal leftHz As Double, ByVal rightHz As Double, Optional ByVal amplitude As Single = 0.9F) As String
         Dim path As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString() & ".wav")
+        Songs.Add(path)
         Using writer As New WaveFileWriter(path, New WaveFormat(44100, 16, 2))
             For n As Integer = 0 To CInt(seconds * 44100) - 1
                 writer.WriteSample(amplitude * CSng(Math.Sin(2 * Math.PI * leftHz * n / 44100)))
