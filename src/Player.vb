@@ -81,9 +81,13 @@ Public Class Player
         'si pas de chaine a lire on arete la
         If mPlayPath = "" Then Exit Sub
 
+        ' The previous song's stream is released before the new one is opened.
+        If Variable_global.Sound <> 0 Then ERRCHECK(FMOD_Sound_Release(Variable_global.Sound))
+
         'On lance la lecture
         Dim result As FMOD_RESULT = FMOD_System_CreateStream(Variable_global.system_Renamed, mPlayPath, FMOD_MODE.FMOD_2D Or FMOD_MODE.FMOD_SOFTWARE, Variable_global.Sound)
         ERRCHECK(result)
+        If result <> FMOD_RESULT.FMOD_OK Then Exit Sub
 
         ' FMOD_CHANNEL_FREE lets FMOD pick the channel and writes its handle into
         ' Variable_global.channel. Pan can only be set after this.

@@ -3,6 +3,7 @@
 ' the clock, and computes the spectrum of what plays with an FFT of the real samples. It has no
 ' sound device behind it.
 Imports System.Diagnostics
+Imports System.Linq
 Imports System.Runtime.CompilerServices
 Imports NAudio.Dsp
 Imports NAudio.Wave
@@ -250,6 +251,17 @@ Public Module Fmod
 
     Public Function FMOD_Channel_Stop(ByVal channel As Integer) As FMOD_RESULT
         Return OnChannel(channel, Sub(target) target.Owner.Channels.Remove(target))
+    End Function
+
+    ''' <summary>Frees the decoded sound and stops the channels that play it; its handle is invalid after.</summary>
+    Public Function FMOD_Sound_Release(ByVal sound As Integer) As FMOD_RESULT
+        Dim released As SoundData = Find(Of SoundData)(sound)
+        If released Is Nothing Then Return FMOD_RESULT.FMOD_ERR_INVALID_HANDLE
+        For Each playing As Channel In Objects.OfType(Of Channel)().Where(Function(c) c.Sound Is released)
+            playing.Owner.Channels.Remove(playing)
+        Next
+        Objects(sound - 1) = Nothing
+        Return FMOD_RESULT.FMOD_OK
     End Function
 
     Public Function FMOD_ErrorString(ByVal errcode As FMOD_RESULT) As String

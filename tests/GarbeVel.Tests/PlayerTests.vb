@@ -33,10 +33,12 @@ Public Class PlayerTests
     <Fact>
     Public Sub PlayStopsWhatPlaysAndAnEmptyPathOnlyStops()
         Play(Wav(2, Low, High))
-        Dim first As Integer = Variable_global.channel, playing As Integer
+        Dim first As Integer = Variable_global.channel, firstSound As Integer = Variable_global.Sound, playing As Integer
         Play(Wav(2, High, Low))
         FMOD_Channel_IsPlaying(first, playing)
         Assert.Equal(0, playing)
+        ' The first song's stream was released: its handle is no longer valid.
+        Assert.Equal(FMOD_RESULT.FMOD_ERR_INVALID_HANDLE, FMOD_Sound_Release(firstSound))
         FMOD_Channel_IsPlaying(Variable_global.channel, playing)
         Assert.Equal(1, playing)
 
