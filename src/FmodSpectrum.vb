@@ -174,10 +174,9 @@ Public Class FmodSpectrum
             For i As Integer = 0 To 511
                 Dim height As Single = (dSpectrum(i, channel) / max) * 200.0F
 
-                ' A bin at full scale gives 200, one past the last row, so it is pulled back to
-                ' 199. With ZoomSpectre -1, max is the largest bin, so the height never goes above
-                ' 200.
-                If (height >= 200.0F) Then height -= 1.0
+                ' A bin at full scale gives 200, one past the last row, and a fixed zoom can give
+                ' more, so the height is pulled back to 199.
+                If (height >= 200.0F) Then height = 199.0F
                 If (height < 0.0F) Then height = 0.0F
                 'on choisit d'affiche soit les deux spectres, soit un des deux
 
@@ -221,8 +220,10 @@ Public Class FmodSpectrum
 
         'on assigne cette image ainsi modifiée en tant que nouvelle image 
         'pour la picturebox
+        ' The previous image is released; the new bitmap stays in use as picSpectrum's image.
+        Dim bmpOld As Image = picSpectrum.Image
         picSpectrum.Image = bmpTemp
-        ' Only the drawing context is released; the bitmap stays in use as picSpectrum's image.
+        If bmpOld IsNot Nothing Then bmpOld.Dispose()
         draw.Dispose()
         draw = Nothing
     End Sub
@@ -464,9 +465,11 @@ Public Class FmodSpectrum
         ' Column 0 holds channel 0 and column 1 holds channel 1.
         ReDim dSpectrum(511, 1)
         If Variable_global.system_Renamed <> 0 Then
-            ' The number of output channels sets how many spectra are read.
+            ' The number of output channels sets how many spectra are read, two at most: the
+            ' views show channels 0 and 1 only.
             result = FMOD_System_GetSoftwareFormat(Variable_global.system_Renamed, 0, FMOD_SOUND_FORMAT.FMOD_SOUND_FORMAT_NONE, Numchannels, 0, FMOD_DSP_RESAMPLER.FMOD_DSP_RESAMPLER_NOINTERP, 0)
             ERRCHECK(result)
+            If Numchannels > 2 Then Numchannels = 2
 
             For channel = 0 To Numchannels - 1
                 If (channel = 0) Then

@@ -1,7 +1,8 @@
 ' Stand-in for the native FMOD Ex sound system (4.24.07): only the members GarbeVel calls, in the
-' forms it calls them. It decodes WAV files for real (NAudio), plays each channel silently against
-' the clock, and computes the spectrum of what plays with an FFT of the real samples. It has no
-' sound device behind it.
+' forms it calls them, and FMOD_System_SetSoftwareFormat for an output of more than two channels,
+' as a surround speaker setup gives. It decodes WAV files for real (NAudio), plays each channel
+' silently against the clock, and computes the spectrum of what plays with an FFT of the real
+' samples. It has no sound device behind it.
 Imports System.Diagnostics
 Imports System.Linq
 Imports System.Runtime.CompilerServices
@@ -54,6 +55,7 @@ Public Module Fmod
 
     Private Class SoundSystem
         Public ReadOnly Channels As New List(Of Channel)
+        Public OutputChannels As Integer = 2
     End Class
 
     Private Class SoundData
@@ -165,11 +167,20 @@ Public Module Fmod
         Return FMOD_RESULT.FMOD_OK
     End Function
 
+    ''' <summary>Keeps only the number of output channels, 2 until it is set.</summary>
+    Public Function FMOD_System_SetSoftwareFormat(ByVal system As Integer, ByVal samplerate As Integer, ByVal format As FMOD_SOUND_FORMAT, ByVal numoutputchannels As Integer, ByVal maxinputchannels As Integer, ByVal resamplemethod As FMOD_DSP_RESAMPLER) As FMOD_RESULT
+        Dim owner As SoundSystem = Find(Of SoundSystem)(system)
+        If owner Is Nothing Then Return FMOD_RESULT.FMOD_ERR_INVALID_HANDLE
+        owner.OutputChannels = numoutputchannels
+        Return FMOD_RESULT.FMOD_OK
+    End Function
+
     Public Function FMOD_System_GetSoftwareFormat(ByVal system As Integer, ByRef samplerate As Integer, ByRef format As FMOD_SOUND_FORMAT, ByRef numoutputchannels As Integer, ByRef maxinputchannels As Integer, ByRef resamplemethod As FMOD_DSP_RESAMPLER, ByRef bits As Integer) As FMOD_RESULT
-        If Find(Of SoundSystem)(system) Is Nothing Then Return FMOD_RESULT.FMOD_ERR_INVALID_HANDLE
+        Dim owner As SoundSystem = Find(Of SoundSystem)(system)
+        If owner Is Nothing Then Return FMOD_RESULT.FMOD_ERR_INVALID_HANDLE
         samplerate = OutputRate
         format = FMOD_SOUND_FORMAT.FMOD_SOUND_FORMAT_PCMFLOAT
-        numoutputchannels = 2
+        numoutputchannels = owner.OutputChannels
         maxinputchannels = 2
         resamplemethod = FMOD_DSP_RESAMPLER.FMOD_DSP_RESAMPLER_NOINTERP
         bits = 32

@@ -17,6 +17,17 @@ Public Class FmodSpectrumTests
     End Sub
 
     <Fact>
+    Public Sub ASurroundOutputShowsItsFirstTwoChannels()
+        FMOD_System_Create(Variable_global.system_Renamed)
+        FMOD_System_SetSoftwareFormat(Variable_global.system_Renamed, 44100, FMOD_SOUND_FORMAT.FMOD_SOUND_FORMAT_PCMFLOAT, 6, 2, FMOD_DSP_RESAMPLER.FMOD_DSP_RESAMPLER_NOINTERP)
+        FMOD_System_Init(Variable_global.system_Renamed, 32, FMOD_INITFLAGS.FMOD_INIT_NORMAL, 0)
+        Play(Wav(2, Low, High))
+        Spectrum.DrawSpectrum()
+        Dim lower = Lit(Graph("VBarGraphe2"))
+        Assert.Equal(HighBar, Array.IndexOf(lower, lower.Max()))
+    End Sub
+
+    <Fact>
     Public Sub ModesPickTheChannelsOfTheFirstGraph()
         Play(Wav(2, Low, High))
         Dim shown = Function(mode As Integer) As Integer()
