@@ -104,6 +104,7 @@ Public Class VbarGraphe
 
             Next
         Next
+        SBrush.Dispose()
     End Sub
 
     'Recalcul
@@ -133,9 +134,9 @@ Public Class VbarGraphe
         Dim nbBAnime As Integer
         For nbL = 0 To 19
             nbBDroit = -28 * mNiveau(nbL) \ 1000 + 28
-            ' A smaller row is higher. When the level rises above the peak, the peak jumps to it
-            ' and its hold restarts.
-            If Pique(nbL) > nbBDroit Then
+            ' A smaller row is higher. When the level reaches or rises above the peak, the peak
+            ' jumps to it and its hold restarts.
+            If Pique(nbL) >= nbBDroit Then
                 Pique(nbL) = nbBDroit
                 Maintiend(nbL) = mTempMaintiend
             Else
