@@ -210,9 +210,8 @@ Public Class FmodSpectrum
 
                             draw.DrawLine(Pens.GreenYellow, i, 200.0F, i, height)
                         ElseIf (channel = 1) Then
-                            Dim m As Single = 100.0F
-                            height = 200.0F - (height / 2.0F) - 100.0
-                            draw.DrawLine(Pens.GreenYellow, i, m, i, height)
+                            height = 200.0F - (height / 2.0F) - 100.0F
+                            draw.DrawLine(Pens.GreenYellow, i, 100.0F, i, height)
                         End If
                 End Select
             Next

@@ -44,7 +44,7 @@ Public Class Player
             End Select
 
             If Variable_global.channel <> 0 Then
-                Dim Result As FMOD_RESULT = FMOD_Channel_SetPan(Variable_global.channel, mPan)
+                FMOD_Channel_SetPan(Variable_global.channel, mPan)
             End If
         End Set
     End Property
